@@ -54,7 +54,7 @@ Public Class clsUpdates
         Dim iFTP As clsFTP = PrepareFTPClass()
         If Not iFTP Is Nothing Then
             'Download the file
-            iFTP.DownloadFile("calvelix_updates.ini", False, Nothing, Nothing)
+            iFTP.DownloadFile("calvelix_updates.ini", MyGlobals.Path.ApplicationPath & "calvelix_updates.ini", False, Nothing)
         End If
         If pblnCloseFTP Then
             iFTP.CloseConnection()
