@@ -79,8 +79,8 @@ Public Class frmSplash
         Select Case eTransaction
             Case eFTPTransaction.Get
                 For Each f As String In arrFiles
-                    ' Downloads are always saved under the application folder.
-                    If f <> "" Then arrTransFiles.Add(Globals.MyGlobals.Path.ApplicationPath & "\" & f)
+                    ' Downloads are saved under File_Path, the application folder when it is unset.
+                    If f <> "" Then arrTransFiles.Add(strFilePath & "\" & f)
                 Next
             Case eFTPTransaction.Put
                 If arrFiles.Count = 0 Then
@@ -99,7 +99,7 @@ Public Class frmSplash
 
                 Else
                     For Each f As String In arrFiles
-                        If f <> "" Then arrTransFiles.Add(Globals.MyGlobals.Path.ApplicationPath & "\" & f)
+                        If f <> "" Then arrTransFiles.Add(strFilePath & "\" & f)
                     Next
                 End If
 

@@ -43,6 +43,12 @@ Public Class JobTests
         Assert.Contains("2 files were successfully uploaded to 127.0.0.1", RunProgram(m_strProgram))
         Assert.Equal("first", File.ReadAllText(ServerFile("a.txt")))
         Assert.Equal("second", File.ReadAllText(ServerFile("b.txt")))
+
+        Dim strFilePath As String = NewFolder()
+        File.WriteAllText(Path.Combine(strFilePath, "d.txt"), "elsewhere")
+        WriteJob("File_Name=d.txt", "File_Path=" & strFilePath)
+        Assert.Contains("1 file was successfully uploaded", RunProgram(m_strProgram))
+        Assert.Equal("elsewhere", File.ReadAllText(ServerFile("d.txt")))
     End Sub
 
     <Fact>
@@ -70,6 +76,11 @@ Public Class JobTests
         WriteJob("File_Name=c.txt", "File_Get=true")
         Assert.Contains("1 file was successfully downloaded from 127.0.0.1", RunProgram(m_strProgram))
         Assert.Equal("remote", File.ReadAllText(ProgramFile("c.txt")))
+
+        Dim strFilePath As String = NewFolder()
+        WriteJob("File_Name=c.txt", "File_Get=true", "File_Path=" & strFilePath)
+        Assert.Contains("1 file was successfully downloaded", RunProgram(m_strProgram))
+        Assert.Equal("remote", File.ReadAllText(Path.Combine(strFilePath, "c.txt")))
     End Sub
 
     <Fact>
