@@ -56,7 +56,7 @@ Public Class clsUpdates
             'Download the file
             iFTP.DownloadFile("calvelix_updates.ini", MyGlobals.Path.ApplicationPath & "calvelix_updates.ini", False, Nothing)
         End If
-        If pblnCloseFTP Then
+        If pblnCloseFTP AndAlso Not iFTP Is Nothing Then
             iFTP.CloseConnection()
         End If
     End Sub
@@ -100,6 +100,7 @@ Public Class clsUpdates
 
             'Download the newest INI file
             DownloadUpdateINIFile(pblnCloseFTP)
+            If Not File.Exists(MyGlobals.Path.ApplicationPath & "calvelix_updates.ini") Then Exit Sub
 
             Dim strProgramVersion As String
             Dim iVersionInfo As System.Diagnostics.FileVersionInfo
@@ -207,7 +208,7 @@ Public Class clsUpdates
             Dim iINI As New clsINI(MyGlobals.Path.ApplicationPath & "calvelix_updates.ini")
 
             '* Pull the proper program version info
-            If iINI.GetBoolean(pstrFile.Replace(".exe", "").Replace(".EXE", ""), "checkforupdates", True) = True Then
+            If iINI.GetBoolean(Path.GetFileNameWithoutExtension(pstrFile), "checkforupdates", True) = True Then
                 Dim strVersion As String = iINI.GetString(Path.GetFileNameWithoutExtension(pstrFile), "version", "")
 
                 Dim strDifferent As Boolean = iFileVersion.ProductVersion <> strVersion
@@ -298,7 +299,8 @@ Public Class clsUpdates
                 i = 0
                 For Each strFileName As String In listfiles
                     Dim blssuccess1 As Boolean = False
-                    While Not blssuccess1
+                    Dim intFailedAttempts As Integer = 0
+                    While Not blssuccess1 AndAlso intFailedAttempts <= 5
 
                         Try
                             If i < intFiles OrElse Dir(strFileName) = "" Then
@@ -314,6 +316,7 @@ Public Class clsUpdates
                             blssuccess1 = True
                         Catch ex As Exception
                             'bypass file error
+                            intFailedAttempts += 1
                         End Try
                     End While
                     i += 1

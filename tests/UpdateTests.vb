@@ -32,6 +32,16 @@ Public Class UpdateTests
         Assert.Contains("versionattempt=0.0.1-new", File.ReadAllText(Path.Combine(m_strProgram, "FTPTransferFile.ini")))
         Assert.False(File.Exists(Path.Combine(m_strProgram, "calvelix_updates.ini")))
         Assert.False(File.Exists(Path.Combine(m_strProgram, "calvelix_updates.exe")))
+
+        File.Delete(Path.Combine(m_strServer, "calvelix_updates.exe"))
+        File.WriteAllLines(Path.Combine(m_strServer, "calvelix_updates.ini"), {"[FTPTransferFile]", "version=0.0.2-new", "autoupdate=true"})
+        Assert.Contains("Unabled to upload files to", RunProgram(m_strProgram))
+    End Sub
+
+    <Fact>
+    Public Sub GoesOnWithoutPromptWhenUpdateServerIsUnreachable()
+        WriteSettings(m_strProgram, "CheckForUpdates=true")
+        Assert.Contains("Unabled to upload files to", RunProgram(m_strProgram))
     End Sub
 
 End Class
