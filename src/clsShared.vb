@@ -49,7 +49,7 @@ Module clsShared
 		Dim files As New List(Of String)()
 
 		Try
-			files.AddRange(System.IO.Directory.GetFiles(path, searchPattern, IO.SearchOption.AllDirectories))
+			files.AddRange(System.IO.Directory.GetFiles(path, searchPattern, searchOption))
 		Catch ex As Exception
 			'UnauthorizedAccessException is thrown even with TopDirectoryOnly so information would NEVER load
 			Try
@@ -228,7 +228,7 @@ Module clsShared
 			Dim oTyped As T = CType(o, T)
 			Dim value As Object
 
-			If TypeOf oTyped Is Short OrElse TypeOf oTyped Is Integer OrElse TypeOf oTyped Is Single Then
+			If TypeOf oTyped Is Short OrElse TypeOf oTyped Is Integer Then
 				If pDefault Is Nothing Then pDefault = 0
 				value = CIntNull(o, CInt(pDefault))
 
@@ -244,7 +244,7 @@ Module clsShared
 				If pDefault Is Nothing Then pDefault = #12:00:00 AM#
 				value = CDateNull(o, CDate(pDefault))
 
-			ElseIf TypeOf oTyped Is Double Then
+			ElseIf TypeOf oTyped Is Double OrElse TypeOf oTyped Is Single Then
 				If pDefault Is Nothing Then pDefault = 0.0
 				value = CDblNull(o, CDbl(pDefault))
 
@@ -299,7 +299,7 @@ Module clsShared
 			If result Then result = p.WaitForExit(10000)
 			If Not result Then p.Kill()
 		Next
-		If pstrFileToRestart <> "" AndAlso File.Exists(pstrFileToRestart) Then Process.Start(pstrFileToRestart)
+		If pstrFileToRestart <> "" AndAlso File.Exists(pstrFileToRestart) Then Process.Start(pstrFileToRestart) : blnOut = True
 
 		Return blnOut
 	End Function
@@ -404,7 +404,7 @@ Module clsShared
 		Dim blnChangeSize As Boolean = c.Size <> size_new
 		Dim size_old As Size = c.Size
 		If blnChangeSize Then c.Size = size_new
-		Dim bmp As New Bitmap(size_new.Width - 1, size_new.Height - 1)
+		Dim bmp As New Bitmap(size_new.Width, size_new.Height)
 		c.DrawToBitmap(bmp, New Rectangle(New Point(0, 0), c.Size))
 		If blnChangeSize Then c.Size = size_old
 		Return bmp
@@ -429,6 +429,7 @@ Module clsShared
 		ogr_new.InterpolationMode = InterpolationMode.HighQualityBilinear
 		ogr_new.SmoothingMode = SmoothingMode.HighQuality
 		ogr_new.DrawImage(bmp, 0, 0, size_new.Width, size_new.Height)
+		ogr_new.Dispose()
 		Return bmpOut
 	End Function
 	''' <summary>
@@ -446,7 +447,7 @@ Module clsShared
 		Dim bmpOut As New Bitmap(size_new.Width, size_new.Height)
 		Using ogr_new As Graphics = Graphics.FromImage(bmpOut)
 			If BackFill Is Nothing Then BackFill = Brushes.Transparent
-			ogr_new.FillRectangle(BackFill, 0, 0, bmpOut.Width - 1, bmpOut.Height - 1)
+			ogr_new.FillRectangle(BackFill, 0, 0, bmpOut.Width, bmpOut.Height)
 			Dim ptCenter As New Point(0, 0)
 			If blnCenter Then ptCenter = New Point(CInt((bmpOut.Width - bmp.Width) / 2), CInt((bmpOut.Height - bmp.Height) / 2))
 			ogr_new.DrawImage(bmp, New Rectangle(ptCenter, bmp.Size), New Rectangle(New Point(0, 0), bmp.Size), GraphicsUnit.Pixel)
@@ -532,11 +533,19 @@ Module clsShared
 			File.Copy(pstrPath, strNewPath)
 		Else
 			Dim rectWindow As Rectangle = System.Windows.Forms.Screen.GetWorkingArea(New Point(1, 1))
-			Dim bmp As Bitmap = ShrinkToRectangle(New Bitmap(pstrPath), rectWindow.Width, rectWindow.Height, False)
+			Dim bmpSource As New Bitmap(pstrPath)
+			Dim bmp As Bitmap = ShrinkToRectangle(bmpSource, rectWindow.Width, rectWindow.Height, False)
+			Dim bmpStep As Bitmap = bmp
 			bmp = CropBmp(bmp, rectWindow.Size, True, System.Drawing.Brushes.Black)
+			If bmp IsNot bmpStep Then bmpStep.Dispose() : bmpStep = bmp
 			rectWindow = System.Windows.Forms.Screen.GetBounds(New Point(1, 1))
 			bmp = CropBmp(bmp, rectWindow.Size, False, System.Drawing.Brushes.Black)
+			If bmp IsNot bmpStep Then bmpStep.Dispose()
+			'The source file stays open until its bitmap is disposed, so an unchanged image is copied first
+			If bmp Is bmpSource Then bmp = New Bitmap(bmpSource)
+			bmpSource.Dispose()
 			bmp.Save(strNewPath, System.Drawing.Imaging.ImageFormat.Bmp)
+			bmp.Dispose()
 		End If
 
 		pstrPath = strNewPath
