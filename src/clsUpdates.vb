@@ -124,8 +124,8 @@ Public Class clsUpdates
             If iINI.GetBoolean(pstrFile.Replace(".exe", "").Replace(".EXE", ""), "checkforupdates", True) = True Then
                 Dim strNewestVersion As String = iINI.GetString(pstrFile.Replace(".exe", "").Replace(".EXE", ""), "version", "")
 
-                Dim strDifferent As Boolean = strProgramVersion <> strNewestVersion
-                If Not strDifferent Then
+                Dim blnDifferent As Boolean = strProgramVersion <> strNewestVersion
+                If Not blnDifferent Then
                     'If we want to force an update
                     If pblnAllowForce Then
                         Dim iResult As DialogResult = MessageBox.Show("Your version matches the current version of this program.||Would you like to force an update now?".Replace("|", vbCrLf), Application.ProductName, MessageBoxButtons.YesNo, MessageBoxIcon.Question)
@@ -211,8 +211,8 @@ Public Class clsUpdates
             If iINI.GetBoolean(Path.GetFileNameWithoutExtension(pstrFile), "checkforupdates", True) = True Then
                 Dim strVersion As String = iINI.GetString(Path.GetFileNameWithoutExtension(pstrFile), "version", "")
 
-                Dim strDifferent As Boolean = iFileVersion.ProductVersion <> strVersion
-                If strDifferent Then
+                Dim blnDifferent As Boolean = iFileVersion.ProductVersion <> strVersion
+                If blnDifferent Then
                     iFileVersion = Nothing
                     'Download the executable
                     DownloadExecutable(Path.GetFileName(pstrFile))
@@ -226,7 +226,7 @@ Public Class clsUpdates
         Dim intSeconds As Integer = 1
         While intSeconds <> 0
             Try
-                'Setup te ftp class
+                'Set up the FTP class
                 iFTPClass = clsFTP.GetInstance(RemoteHost, "", RemoteUser, RemotePassword, 21)
                 With iFTPClass
                     If .Login(False) Then
@@ -255,13 +255,11 @@ Public Class clsUpdates
 
     Public Shared Sub DownloadExecutable(ByVal pstrFiles As String, Optional ByVal pstrDownFiles As String = "", Optional ByVal pblnExecute As Boolean = False, Optional ByVal Progbar As System.Windows.Forms.ProgressBar = Nothing)
 
-        Dim blssuccess As Boolean = False
         Dim iFTP As clsFTP
         Dim listfiles() As String
         Dim intFiles As Integer = 0
-        Dim listfiles2() As String
+        Dim listdownfiles() As String
         Dim strLogFile As String = ""
-        Dim strdownlist(0) As String
 
 
         iFTP = PrepareFTPClass()
@@ -283,10 +281,10 @@ Public Class clsUpdates
 
                 'Split off the list of files to download if any are present
                 listfiles = pstrFiles.Split("|")
-                listfiles2 = pstrDownFiles.Split("|")
+                listdownfiles = pstrDownFiles.Split("|")
                 'If the creation of local files is not set up, uses the same as remote.
-                If listfiles2.Length = 0 OrElse listfiles2(0) = "" OrElse listfiles.Length <> listfiles2.Length Then
-                    listfiles2 = listfiles
+                If listdownfiles.Length = 0 OrElse listdownfiles(0) = "" OrElse listfiles.Length <> listdownfiles.Length Then
+                    listdownfiles = listfiles
                 End If
 
                 intFiles = listfiles.Length
@@ -298,9 +296,9 @@ Public Class clsUpdates
 
                 i = 0
                 For Each strFileName As String In listfiles
-                    Dim blssuccess1 As Boolean = False
+                    Dim blnSuccess As Boolean = False
                     Dim intFailedAttempts As Integer = 0
-                    While Not blssuccess1 AndAlso intFailedAttempts <= 5
+                    While Not blnSuccess AndAlso intFailedAttempts <= 5
 
                         Try
                             If i < intFiles OrElse Dir(strFileName) = "" Then
@@ -311,9 +309,9 @@ Public Class clsUpdates
                                     File.Delete(MyGlobals.Path.ApplicationPath & strFileName)
                                 End If
 
-                                .DownloadFile(strFileName, MyGlobals.Path.ApplicationPath & listfiles2(i), False, Progbar)
+                                .DownloadFile(strFileName, MyGlobals.Path.ApplicationPath & listdownfiles(i), False, Progbar)
                             End If
-                            blssuccess1 = True
+                            blnSuccess = True
                         Catch ex As Exception
                             'bypass file error
                             intFailedAttempts += 1
@@ -324,7 +322,7 @@ Public Class clsUpdates
                 .CloseConnection()
                 If pblnExecute Then
                     If listfiles.Length > 0 Then
-                        Process.Start(MyGlobals.Path.ApplicationPath & listfiles2(0))
+                        Process.Start(MyGlobals.Path.ApplicationPath & listdownfiles(0))
                     End If
                 End If
 
