@@ -122,7 +122,7 @@ Module clsShared
 		Select Case m_intHourGlassThreads 'display the current function as the hour glass if the current thread intends to show it
 			Case Is <= 0
 				System.Windows.Forms.Cursor.Current = Cursors.Default
-			Case 1, Is > 1
+			Case Is >= 1
 				System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
 		End Select
 	End Sub
@@ -215,7 +215,7 @@ Module clsShared
 		End Try
 	End Function
 	''' <summary>
-	''' Returns a variable that is t 
+	''' Converts o to type T, or returns pDefault when o is empty or can't be converted
 	''' </summary>
 	''' <typeparam name="T"></typeparam>
 	''' <param name="o">Object to convert into T type</param>
@@ -280,7 +280,7 @@ Module clsShared
 		Return Not e.Cancel
 	End Function
 	''' <summary>
-	''' Attempts to exit the Application with Transfer File instance that started that instance
+	''' Attempts to exit the application, then starts it again
 	''' </summary>
 	''' <returns></returns>
 	''' <remarks></remarks>
@@ -522,9 +522,9 @@ Module clsShared
 	''' <remarks></remarks>
 	Public Function CreateImageAsDesktopBackground(pstrPath As String, pstrNewPath As String, Optional pblnCropToFit As Boolean = True) As String
 		Dim strNewPath As String = System.Environment.GetFolderPath(Environment.SpecialFolder.MyPictures)
-		If True = System.IO.Path.IsPathRooted(pstrNewPath) Then
+		If System.IO.Path.IsPathRooted(pstrNewPath) Then
 			strNewPath = pstrNewPath
-		ElseIf True = ("" <> System.IO.Path.GetFileName(pstrNewPath)) Then
+		ElseIf System.IO.Path.GetFileName(pstrNewPath) <> "" Then
 			strNewPath = strNewPath & "\" & pstrNewPath
 		Else
 			strNewPath = strNewPath & "\" & System.IO.Path.GetFileName(pstrPath)
@@ -548,9 +548,7 @@ Module clsShared
 			bmp.Dispose()
 		End If
 
-		pstrPath = strNewPath
-
-		Return pstrPath
+		Return strNewPath
 	End Function
 	''' <summary>
 	''' Class Desktop to Set the Background
