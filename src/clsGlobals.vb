@@ -106,16 +106,13 @@ Public Class clsGlobals
 
   Public ReadOnly Property ProgramName() As String
     Get
-      Dim value As String = My.Application.Info.AssemblyName
-      Return value
+      Return My.Application.Info.AssemblyName
     End Get
   End Property
 
   Public ReadOnly Property ProgramVersion() As String
     Get
-      Dim fvi = FileVersionInfo.GetVersionInfo(Windows.Forms.Application.ExecutablePath)
-      Dim value As String = fvi.ProductVersion
-      Return value
+      Return FileVersionInfo.GetVersionInfo(Windows.Forms.Application.ExecutablePath).ProductVersion
     End Get
   End Property
 

@@ -57,12 +57,12 @@ Public Class frmSplash
         Dim strFilePath As String = clsShared.ReadIniValue("FTPTransferFile", "File_Path", Globals.MyGlobals.Path.ApplicationPath & "\", "").Replace("/", "\")
 
         Dim arrFiles As New System.Collections.Generic.List(Of String)
-        arrFiles.AddRange(clsShared.ReadIniValue("FTPTransferFile", "File_Name", "", "").Split(CChar("|")))
+        arrFiles.AddRange(clsShared.ReadIniValue("FTPTransferFile", "File_Name", "", "").Split("|"c))
         ' Splitting an empty string yields one empty item, so it is cleared to mean no files.
         If arrFiles.Count = 1 AndAlso arrFiles.Item(0) = "" Then arrFiles.Clear()
 
         Dim arrFilesDel As New System.Collections.Generic.List(Of String)
-        arrFilesDel.AddRange(clsShared.ReadIniValue("FTPTransferFile", "File_Delete", "", "").Split(CChar("|")))
+        arrFilesDel.AddRange(clsShared.ReadIniValue("FTPTransferFile", "File_Delete", "", "").Split("|"c))
         If arrFilesDel.Count = 1 AndAlso arrFilesDel.Item(0) = "" Then arrFilesDel.Clear()
 
 
@@ -87,14 +87,12 @@ Public Class frmSplash
                     Dim fd As New OpenFileDialog()
                     fd.InitialDirectory = Globals.MyGlobals.Path.ApplicationPath
                     fd.Multiselect = True
-                    Dim dr As System.Windows.Forms.DialogResult = fd.ShowDialog()
                     ' Cancelling the dialog ends the whole application.
-                    If dr = System.Windows.Forms.DialogResult.Cancel Then End
+                    If fd.ShowDialog() = System.Windows.Forms.DialogResult.Cancel Then End
                     Dim arrFile() As String = fd.FileNames()
                     For i As Integer = 0 To arrFile.Length - 1
 
-                        Dim strFile = arrFile(i)
-                        arrTransFiles.Add(strFile)
+                        arrTransFiles.Add(arrFile(i))
                     Next
 
                 Else
