@@ -1,5 +1,5 @@
 ''' <summary>
-''' One test a job of the program (shared/JOBS.md), each running the built program against the
+''' One test for each thing the program does, each running the built program against the
 ''' stand-in FTP server.
 ''' </summary>
 Public Class JobTests
